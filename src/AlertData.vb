@@ -6,7 +6,7 @@ Namespace Global.Ralvaria.Models
     ''' One alert, as queued by AddNewAlert or read back from a row of alerts.
     ''' </summary>
     Public Class AlertData
-        Public id As Integer = -1
+        Public id As Integer
         Public name As String
         Public description As String
         Public alert_source As String
