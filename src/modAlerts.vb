@@ -59,7 +59,9 @@ Public Module modAlerts
             ' row is written.
             alertData.timestamp = cDb.UtcNowForDBInsert()
             alertData.user_id = iUserId
-            alertQueue.Enqueue(alertData)
+            SyncLock alertQueue
+                alertQueue.Enqueue(alertData)
+            End SyncLock
             Return True
         End Function
 
@@ -124,7 +126,7 @@ Public Module modAlerts
                 SyncLock alertQueue
                     ' Peek, then Dequeue only after a successful insert. A failing alert stays
                     ' at the head of the queue, stops this run, and is retried first on the
-                    ' next tick.
+                    ' next tick, behind the alerts of this run that it rolls back.
                     Do While (alertQueue.Count > 0) AndAlso (bProcessed <> False)
                         Dim LogEvent As AlertData = alertQueue.Peek
                         Dim iLastinsertedId As Integer = -1
@@ -135,11 +137,11 @@ Public Module modAlerts
                             ' acknowledged touch the muster table.
                             If LogEvent.user_id > -1 And LogEvent.acknowledged_flags = 1 Then
                                 If LogEvent.alert_source_type = ALERT_SOURCE_TYPES.MUSTER Then
-                                    ProcessMusterAlertInsertion(LogEvent, conn, trans, iLastinsertedId)
+                                    bProcessed = ProcessMusterAlertInsertion(LogEvent, conn, trans, iLastinsertedId)
                                 ElseIf LogEvent.alert_source_type = ALERT_SOURCE_TYPES.MUSTER_CANCELLED Then
                                     ' Soft-deletes the user's open muster rows instead of
                                     ' adding an alert link.
-                                    ProcessMusterAlertDeletion(LogEvent, conn, trans)
+                                    bProcessed = ProcessMusterAlertDeletion(LogEvent, conn, trans)
                                 End If
                             End If
                             ' Takes the identity read back right after the insert. A failed
@@ -181,6 +183,17 @@ Public Module modAlerts
                     conn = Nothing
                 End If
             End Try
+
+            If (bProcessed = False) Then
+                ' Nothing of this run was committed, so its alerts go back to the head of the
+                ' queue, in their order, and are not raised.
+                SyncLock alertQueue
+                    lstProcessed.AddRange(alertQueue)
+                    alertQueue.Clear()
+                    lstProcessed.ForEach(AddressOf alertQueue.Enqueue)
+                End SyncLock
+                lstProcessed.Clear()
+            End If
 
             'fire new alerts available
             If (lstProcessed.Count > 0) Then

@@ -77,6 +77,7 @@ Public Class AlertsTests
     <Fact>
     Public Sub ProcessNextAlertQueue_KeepsAFailingAlertAtTheHead_AndRaisesNothing()
         Dim handler = NewHandler()
+        handler.AddNewAlert("Ahead", "rolled back with the failing one", "reader-1", ALERT_SOURCE_TYPES.RFID, False, -1)
         handler.AddNewAlert(New String("x"c, 300), "name too long for its column", "reader-1", ALERT_SOURCE_TYPES.RFID, False, -1)
         handler.AddNewAlert("Behind", "queued after the failing one", "reader-1", ALERT_SOURCE_TYPES.RFID, False, -1)
         handler.ProcessNextAlertQueueIfPossible()
@@ -98,6 +99,19 @@ Public Class AlertsTests
         Dim link = Assert.Single(Rows("SELECT alert_id, user_id FROM alerts_muster_activities").Cast(Of DataRow))
         Assert.Equal(m_batches(0).alerts(0).id, link("alert_id"))
         Assert.Equal(7, link("user_id"))
+
+        ' A link that fails rolls its alert back, and the alert is written on a later tick.
+        handler.AddNewAlert("Muster", "link fails first", "panel-1", ALERT_SOURCE_TYPES.MUSTER, True, 8)
+        Rows("RENAME TABLE alerts_muster_activities TO muster_away")
+        Try
+            handler.ProcessNextAlertQueueIfPossible()
+        Finally
+            Rows("RENAME TABLE muster_away TO alerts_muster_activities")
+        End Try
+        Assert.Single(m_batches)
+        Assert.Equal(4, Rows("SELECT id FROM alerts").Count)
+        handler.ProcessNextAlertQueueIfPossible()
+        Assert.Equal(m_batches(1).alerts(0).id, Rows("SELECT alert_id FROM alerts_muster_activities WHERE user_id = 8")(0)("alert_id"))
     End Sub
 
     <Fact>
