@@ -23,6 +23,7 @@ Namespace Global.Ralvaria.Models
             name = drow.Field(Of String)("name")
             description = drow.Field(Of String)("description")
             alert_source = drow.Field(Of String)("alert_source")
+            alert_source_type = CType(drow.Field(Of Integer)("alert_source_type"), ALERT_SOURCE_TYPES)
             acknowledged_flags = drow.Field(Of Integer)("acknowledged_flags")
             timestamp = drow.Field(Of DateTime)("timestamp")
         End Sub

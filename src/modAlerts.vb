@@ -256,11 +256,12 @@ Public Module modAlerts
                 ' Built once on first use and reused. Connection and Transaction are
                 ' reassigned each call because every tick opens a new connection.
                 If (ds_ServerLogInsert Is Nothing) Then
-                    ds_ServerLogInsert = m_db.NewDbCommand("INSERT INTO alerts (name,description,alert_source,timestamp,updated_at,created_at) VALUES(@name,@description,@alert_source,@timestamp,@updated_at,@created_at)", conn)
+                    ds_ServerLogInsert = m_db.NewDbCommand("INSERT INTO alerts (name,description,alert_source,alert_source_type,acknowledged_flags,timestamp,updated_at,created_at) VALUES(@name,@description,@alert_source,@alert_source_type,@acknowledged_flags,@timestamp,@updated_at,@created_at)", conn)
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("name", DbType.String, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("description", DbType.String, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("alert_source", DbType.String, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("alert_source_type", DbType.Int32, Nothing))
+                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("acknowledged_flags", DbType.Int32, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("timestamp", DbType.DateTime, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("updated_at", DbType.DateTime, Nothing))
                     ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("created_at", DbType.DateTime, Nothing))
@@ -272,6 +273,7 @@ Public Module modAlerts
                 ds_ServerLogInsert.Parameters("description").Value = le.description
                 ds_ServerLogInsert.Parameters("alert_source").Value = le.alert_source
                 ds_ServerLogInsert.Parameters("alert_source_type").Value = le.alert_source_type
+                ds_ServerLogInsert.Parameters("acknowledged_flags").Value = le.acknowledged_flags
                 ds_ServerLogInsert.Parameters("timestamp").Value = le.timestamp
                 ds_ServerLogInsert.Parameters("updated_at").Value = le.timestamp
                 ' created_at is the write time, while timestamp/updated_at are the queue time.

@@ -54,9 +54,9 @@ Public Class AlertsTests
         g_alertQueueHandler.ProcessNextAlertQueueIfPossible()
         g_alertQueueHandler = Nothing
 
-        Dim written = Rows("SELECT name, description, alert_source FROM alerts")
+        Dim written = Rows("SELECT name, description, alert_source, alert_source_type FROM alerts")
         Assert.Equal(1, written.Count)
-        Assert.Equal(New Object() {"Door", "Door 3 forced", "reader-3"}, written(0).ItemArray)
+        Assert.Equal(New Object() {"Door", "Door 3 forced", "reader-3", 0}, written(0).ItemArray)
     End Sub
 
     <Fact>
@@ -136,8 +136,12 @@ Public Class AlertsTests
     <Fact>
     Public Sub SendUnProcessedAlerts_RaisesEveryUnacknowledgedRow()
         Dim queued As New DateTime(2026, 1, 2, 3, 4, 5)
-        Rows("INSERT INTO alerts (name, description, alert_source, acknowledged_flags, timestamp) VALUES ('Open', 'not yet seen', 'reader-1', 0, @p0), ('Seen', 'acknowledged', 'reader-2', 1, @p0)", queued)
-        NewHandler().SendUnProcessedAlerts()
+        Rows("INSERT INTO alerts (name, description, alert_source, alert_source_type, acknowledged_flags, timestamp) VALUES ('Open', 'not yet seen', 'reader-1', 2, 0, @p0)", queued)
+        Dim handler = NewHandler()
+        handler.AddNewAlert("Seen", "acknowledged when queued", "reader-2", ALERT_SOURCE_TYPES.RFID, True, -1)
+        handler.ProcessNextAlertQueueIfPossible()
+        m_batches.Clear()
+        handler.SendUnProcessedAlerts()
 
         Dim batch = Assert.Single(m_batches)
         Assert.Equal(1, batch.count)
@@ -145,6 +149,7 @@ Public Class AlertsTests
         Assert.Equal(CInt(Rows("SELECT id FROM alerts WHERE name = 'Open'")(0)("id")), alert.id)
         Assert.Equal({"Open", "not yet seen", "reader-1"}, {alert.name, alert.description, alert.alert_source})
         Assert.Equal(0, alert.acknowledged_flags)
+        Assert.Equal(ALERT_SOURCE_TYPES.DATA_MANAGER, alert.alert_source_type)
         Assert.Equal(queued, alert.timestamp)
     End Sub
 
