@@ -291,6 +291,7 @@ Public Module modAlerts
                 Dim sMsg As String = "Error adding to alerts log:" & ex.Message.ToString & ControlChars.CrLf &
                                       le.alert_source & ControlChars.CrLf &
                                       le.description
+                Trace.TraceError(sMsg)
                 bReturn = False
             Finally
             End Try
@@ -326,6 +327,7 @@ Public Module modAlerts
                 Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message.ToString & ControlChars.CrLf &
                                       "Alert id: " & iLastInsertedAlert & ControlChars.CrLf &
                                       "User id: " & le.user_id
+                Trace.TraceError(sMsg)
                 bReturn = False
             Finally
             End Try
@@ -357,6 +359,7 @@ Public Module modAlerts
             Catch ex As Exception
                 Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message.ToString & ControlChars.CrLf &
                                       "User id: " & le.user_id
+                Trace.TraceError(sMsg)
                 bReturn = False
             Finally
             End Try
