@@ -46,11 +46,11 @@ Public Module modAlerts
         Public tmr_alertQueue As System.Threading.Timer = Nothing
         Public tmr_unprocessedAlerts As System.Threading.Timer = Nothing
 
-        Public Function AddNewAlert(ByVal sName As String, ByVal sDescription As String, ByVal sSource As String, ByVal iSOurceType As ALERT_SOURCE_TYPES, ByVal bAcknowledged As Boolean, ByVal iUserId As Integer) As Boolean
+        Public Function AddNewAlert(ByVal sName As String, ByVal sDescription As String, ByVal sSource As String, ByVal iSourceType As ALERT_SOURCE_TYPES, ByVal bAcknowledged As Boolean, ByVal iUserId As Integer) As Boolean
             Dim alertData As New AlertData
 
             alertData.alert_source = sSource
-            alertData.alert_source_type = iSOurceType
+            alertData.alert_source_type = iSourceType
             alertData.name = sName
             alertData.description = sDescription
             ' Stored as 1 or 0. SendUnProcessedAlerts picks up rows where this is 0.
