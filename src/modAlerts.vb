@@ -99,7 +99,6 @@ Public Module modAlerts
             Dim conn As DbConnection = Nothing
             Dim trans As DbTransaction = Nothing
             Dim lstProcessed As New List(Of AlertData)
-            Dim Delimiters As Char() = {" "c, ControlChars.Quote, ";"c}
 
             'read events from queue
             SyncLock alertQueue
@@ -215,7 +214,6 @@ Public Module modAlerts
             End If
             Dim conn As DbConnection = Nothing
             Dim lstUnProcessed As New List(Of AlertData)
-            Dim Delimiters As Char() = {" "c, ControlChars.Quote, ";"c}
 
             Try
                 conn = m_db.CreateDbConnection("")
