@@ -286,7 +286,7 @@ Public Module modAlerts
 
                 bReturn = True
             Catch ex As Exception
-                Dim sMsg As String = "Error adding to alerts log:" & ex.Message.ToString & ControlChars.CrLf &
+                Dim sMsg As String = "Error adding to alerts log:" & ex.Message & ControlChars.CrLf &
                                       le.alert_source & ControlChars.CrLf &
                                       le.description
                 Trace.TraceError(sMsg)
@@ -322,7 +322,7 @@ Public Module modAlerts
 
                 bReturn = True
             Catch ex As Exception
-                Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message.ToString & ControlChars.CrLf &
+                Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message & ControlChars.CrLf &
                                       "Alert id: " & iLastInsertedAlert & ControlChars.CrLf &
                                       "User id: " & le.user_id
                 Trace.TraceError(sMsg)
@@ -355,7 +355,7 @@ Public Module modAlerts
 
                 bReturn = True
             Catch ex As Exception
-                Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message.ToString & ControlChars.CrLf &
+                Dim sMsg As String = "Error adding to Alerts Muster Activities:" & ex.Message & ControlChars.CrLf &
                                       "User id: " & le.user_id
                 Trace.TraceError(sMsg)
                 bReturn = False
