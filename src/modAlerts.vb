@@ -369,13 +369,13 @@ Public Module modAlerts
             If (tmr_alertQueue IsNot Nothing) Then
                 ' Stops further callbacks before disposing. A callback already running is not
                 ' waited for and may still finish.
-                tmr_alertQueue.Change(-1, -1)
+                tmr_alertQueue.Change(Timeout.Infinite, Timeout.Infinite)
                 tmr_alertQueue.Dispose()
                 tmr_alertQueue = Nothing
             End If
 
             If (tmr_unprocessedAlerts IsNot Nothing) Then
-                tmr_unprocessedAlerts.Change(-1, -1)
+                tmr_unprocessedAlerts.Change(Timeout.Infinite, Timeout.Infinite)
                 tmr_unprocessedAlerts.Dispose()
                 tmr_unprocessedAlerts = Nothing
             End If
