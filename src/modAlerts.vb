@@ -40,7 +40,7 @@ Public Module modAlerts
         Public Event AlertIsAvailable(ByVal lstAlerts As List(Of AlertData), ByVal iQueueCount As Integer)
         Private alertQueue As New Queue(Of AlertData)
         Private m_db As cDb = Nothing
-        Private ds_ServerLogInsert As DbCommand = Nothing
+        Private ds_AlertInsert As DbCommand = Nothing
         Private ds_AlertMusterInsert As DbCommand = Nothing
         Private ds_AlertMusterUpdate As DbCommand = Nothing
         Public tmr_alertQueue As System.Threading.Timer = Nothing
@@ -253,33 +253,33 @@ Public Module modAlerts
             Try
                 ' Built once on first use and reused. Connection and Transaction are
                 ' reassigned each call because every tick opens a new connection.
-                If (ds_ServerLogInsert Is Nothing) Then
-                    ds_ServerLogInsert = m_db.NewDbCommand("INSERT INTO alerts (name,description,alert_source,alert_source_type,acknowledged_flags,timestamp,updated_at,created_at) VALUES(@name,@description,@alert_source,@alert_source_type,@acknowledged_flags,@timestamp,@updated_at,@created_at)", conn)
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("name", DbType.String, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("description", DbType.String, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("alert_source", DbType.String, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("alert_source_type", DbType.Int32, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("acknowledged_flags", DbType.Int32, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("timestamp", DbType.DateTime, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("updated_at", DbType.DateTime, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("created_at", DbType.DateTime, Nothing))
+                If (ds_AlertInsert Is Nothing) Then
+                    ds_AlertInsert = m_db.NewDbCommand("INSERT INTO alerts (name,description,alert_source,alert_source_type,acknowledged_flags,timestamp,updated_at,created_at) VALUES(@name,@description,@alert_source,@alert_source_type,@acknowledged_flags,@timestamp,@updated_at,@created_at)", conn)
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("name", DbType.String, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("description", DbType.String, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("alert_source", DbType.String, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("alert_source_type", DbType.Int32, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("acknowledged_flags", DbType.Int32, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("timestamp", DbType.DateTime, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("updated_at", DbType.DateTime, Nothing))
+                    ds_AlertInsert.Parameters.Add(m_db.NewDbParameter("created_at", DbType.DateTime, Nothing))
                 End If
-                ds_ServerLogInsert.Connection = conn
-                ds_ServerLogInsert.Transaction = trans
+                ds_AlertInsert.Connection = conn
+                ds_AlertInsert.Transaction = trans
 
-                ds_ServerLogInsert.Parameters("name").Value = le.name
-                ds_ServerLogInsert.Parameters("description").Value = le.description
-                ds_ServerLogInsert.Parameters("alert_source").Value = le.alert_source
-                ds_ServerLogInsert.Parameters("alert_source_type").Value = le.alert_source_type
-                ds_ServerLogInsert.Parameters("acknowledged_flags").Value = le.acknowledged_flags
-                ds_ServerLogInsert.Parameters("timestamp").Value = le.timestamp
-                ds_ServerLogInsert.Parameters("updated_at").Value = le.timestamp
+                ds_AlertInsert.Parameters("name").Value = le.name
+                ds_AlertInsert.Parameters("description").Value = le.description
+                ds_AlertInsert.Parameters("alert_source").Value = le.alert_source
+                ds_AlertInsert.Parameters("alert_source_type").Value = le.alert_source_type
+                ds_AlertInsert.Parameters("acknowledged_flags").Value = le.acknowledged_flags
+                ds_AlertInsert.Parameters("timestamp").Value = le.timestamp
+                ds_AlertInsert.Parameters("updated_at").Value = le.timestamp
                 ' created_at is the write time, while timestamp/updated_at are the queue time.
                 ' An alert queued at 10:00:01 and written on the 10:00:05 tick gets created_at
                 ' 4 s later than timestamp.
-                ds_ServerLogInsert.Parameters("created_at").Value = cDb.UtcNowForDBInsert()
+                ds_AlertInsert.Parameters("created_at").Value = cDb.UtcNowForDBInsert()
 
-                ds_ServerLogInsert.ExecuteNonQuery()
+                ds_AlertInsert.ExecuteNonQuery()
                 ' Read on the same connection and transaction so the identity belongs to the
                 ' row just inserted.
                 iLastinsertedId = m_db.ExecuteScalarQuery(m_db.SQL_LAST_INSERTED_IDENTITY(), "", conn, trans, "")
